@@ -1,0 +1,4 @@
+Partial Public Class Window1
+    Inherits System.Windows.Window
+
+End Class
