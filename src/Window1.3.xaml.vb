@@ -304,7 +304,7 @@ Partial Public Class Window1
 
     Public Sub DownloadThread(freeSlot As Integer, VideoCode As String, pageURL As String, SaveAs As String, Artist As String, SongTitle As String, VideoTitle As String)
         Dim MyDownloadRef = MyDownload(freeSlot)
-        Dim testThread As New Thread(Sub() MyDownloadRef.Download())
+        Dim testThread As New Thread(Sub() MyDownloadRef.DownloadSegmented())
 
         MyDownload(freeSlot).Serial = Serial
 

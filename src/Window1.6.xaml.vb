@@ -184,7 +184,7 @@ Partial Public Class Window1
                 Dim sb As Integer = 0
                 For i As Integer = 0 To THREAD_COUNT
                     dr(i) = New DownloadRangeClass
-                    dt(i) = New Thread(AddressOf dr(i).Download)
+                    dt(i) = New Thread(AddressOf dr(i).DownloadRange)
                     dr(i).URL = URL
                     dr(i).StartByte = sb
                     dr(i).EndByte = sb + PartSize - 1

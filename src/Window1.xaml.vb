@@ -83,18 +83,11 @@ Partial Public Class Window1
 
     Friend WithEvents BottomBorder As System.Windows.Controls.Border
     Friend WithEvents TopBorder As System.Windows.Controls.Border
-    Friend WithEvents SearchBt As System.Windows.Controls.Button
     Friend WithEvents Image1 As System.Windows.Controls.Image
     Friend WithEvents SearchLb As System.Windows.Controls.Label
     Friend WithEvents SearchBoxBorder As System.Windows.Controls.Border
-    Friend WithEvents SearchBox As System.Windows.Controls.TextBox
     Friend WithEvents Grid1 As System.Windows.Controls.Grid
     Friend WithEvents ResultsBorder As System.Windows.Controls.Border
-    Friend WithEvents ResultsScrollViewer As System.Windows.Controls.ScrollViewer
-    Friend WithEvents ResultsStackPanel As System.Windows.Controls.StackPanel
-    Friend WithEvents NextBt As System.Windows.Controls.Button
-    Friend WithEvents BackBt As System.Windows.Controls.Button
-    Friend WithEvents PageLb As System.Windows.Controls.Label
     Friend WithEvents DownloadsBorder As System.Windows.Controls.Border
     Friend WithEvents ScrollViewer1 As System.Windows.Controls.ScrollViewer
     Friend WithEvents DownloadsStackPanel As System.Windows.Controls.StackPanel

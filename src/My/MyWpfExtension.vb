@@ -72,7 +72,6 @@ Namespace My
         ''' <summary>
         ''' Contains functions used to create and manage WPF windows defined in this project.
         ''' </summary>
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
         <Global.System.Runtime.CompilerServices.CompilerGenerated()> _
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
         Friend NotInheritable Class MyWindows
