@@ -90,20 +90,16 @@ Partial Public Class Window1
     Friend WithEvents ResultsBorder As System.Windows.Controls.Border
     Friend WithEvents DownloadsBorder As System.Windows.Controls.Border
     Friend WithEvents ScrollViewer1 As System.Windows.Controls.ScrollViewer
-    Friend WithEvents DownloadsStackPanel As System.Windows.Controls.StackPanel
     Friend WithEvents Grid2 As System.Windows.Controls.Grid
     Friend WithEvents Label3 As System.Windows.Controls.Label
     Friend WithEvents Label2 As System.Windows.Controls.Label
     Friend WithEvents Label4 As System.Windows.Controls.Label
     Friend WithEvents Label5 As System.Windows.Controls.Label
     Friend WithEvents GridSplitter1 As System.Windows.Controls.GridSplitter
-    Friend WithEvents removeFinishedBt As System.Windows.Controls.Button
     Friend WithEvents removeFinishedImage As System.Windows.Controls.Image
     Friend WithEvents removeFinishedLb As System.Windows.Controls.Label
-    Friend WithEvents removeAllBt As System.Windows.Controls.Button
     Friend WithEvents removeAllImage As System.Windows.Controls.Image
     Friend WithEvents removeAllLb As System.Windows.Controls.Label
-    Friend WithEvents addToiTunesCB As System.Windows.Controls.CheckBox
     Friend WithEvents Label7 As System.Windows.Controls.Label
     Friend WithEvents Label8 As System.Windows.Controls.Label
     Friend WithEvents orderbyCB As System.Windows.Controls.ComboBox
@@ -112,55 +108,17 @@ Partial Public Class Window1
     Friend WithEvents viewCount As System.Windows.Controls.ComboBoxItem
     Friend WithEvents rating As System.Windows.Controls.ComboBoxItem
     Friend WithEvents strictSearch As System.Windows.Controls.CheckBox
-    Friend WithEvents SaveFolderTB As System.Windows.Controls.TextBox
-    Friend WithEvents changeSaveFolderBt As System.Windows.Controls.Button
     Friend WithEvents changeSaveFolderImage As System.Windows.Controls.Image
     Friend WithEvents changeSaveFolderLb As System.Windows.Controls.Label
     Friend WithEvents Label1 As System.Windows.Controls.Label
     Friend WithEvents Label9 As System.Windows.Controls.Label
-    Friend WithEvents audioFormatCB As System.Windows.Controls.ComboBox
-    Friend WithEvents AsIs As System.Windows.Controls.ComboBoxItem
-    Friend WithEvents avi As System.Windows.Controls.ComboBoxItem
-    Friend WithEvents mp4 As System.Windows.Controls.ComboBoxItem
-    Friend WithEvents wmv As System.Windows.Controls.ComboBoxItem
-    Friend WithEvents mpeg As System.Windows.Controls.ComboBoxItem
-    Friend WithEvents mp3 As System.Windows.Controls.ComboBoxItem
-    Friend WithEvents m4a As System.Windows.Controls.ComboBoxItem
-    Friend WithEvents wma As System.Windows.Controls.ComboBoxItem
-    Friend WithEvents aac As System.Windows.Controls.ComboBoxItem
-    Friend WithEvents wav As System.Windows.Controls.ComboBoxItem
     Friend WithEvents Label6 As System.Windows.Controls.Label
-    Friend WithEvents LogoImg As System.Windows.Controls.Image
-    Friend WithEvents openFolder As System.Windows.Controls.Button
     Friend WithEvents openFolderImage As System.Windows.Controls.Image
     Friend WithEvents openFolderLb As System.Windows.Controls.Label
     Friend WithEvents TopShadow As System.Windows.Controls.Image
     Friend WithEvents Menu1 As System.Windows.Controls.Menu
     Friend WithEvents MenuItem1 As System.Windows.Controls.MenuItem
-    Friend WithEvents exitMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents setSaveFolder As System.Windows.Controls.MenuItem
     Friend WithEvents audioFormatMainMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents AsIsMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents aviMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents mp4Menu As System.Windows.Controls.MenuItem
-    Friend WithEvents wmvMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents mpegMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents mp3Menu As System.Windows.Controls.MenuItem
-    Friend WithEvents m4aMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents wmaMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents aacMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents wavMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents openSaveFolder As System.Windows.Controls.MenuItem
-    Friend WithEvents addToiTunesMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuHelp As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuUpdate As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuAbout As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuLike As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuTwitter As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuGoogle As System.Windows.Controls.MenuItem
-    Friend WithEvents activateMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents MenuBuy As System.Windows.Controls.MenuItem
-    Friend WithEvents DemoLb As System.Windows.Controls.Label
 
     Sub New()
         ' Registers Bass.Net before the window and its controls are built.
