@@ -124,7 +124,7 @@ Partial Public Class Window1
         DownPlayBt(pageNum).BorderBrush = Brushes.Transparent
         DownPlayBt(pageNum).Tag = pageNum
         DownPlayBt(pageNum).IsEnabled = False
-        AddHandler DownPlayBt(pageNum).Click, AddressOf DownAlbumCover_Click
+        AddHandler DownPlayBt(pageNum).Click, AddressOf DownPlayBt_Click
         ''' CREATE DOWNLOAD GRID ELEMENT
         DownGrid(pageNum) = New Grid
         DownGrid(pageNum).ShowGridLines = False

@@ -305,7 +305,7 @@ Partial Public Class Window1
 
         'ISURLYOUTUBE2 FUNCTION
         Private Function isUrlYoutube2(ByVal url As String) As Boolean
-            Dim isYoutube As Boolean = False
+            Dim isYoutube As Boolean = Text.RegularExpressions.Regex.IsMatch(url, "(?i)^https?://(www\.)?youtube\.com/watch\?v=")
 
             Return isYoutube
         End Function

@@ -62,10 +62,10 @@ Partial Public Class Window1
 
             If (AlbumCoverURL <> "") Then
                 SaveImageAs = inFilename & ".jpg"
-                ' The cover path is kept in SaveAs so that the picture step below reads the same
-                ' file.
-                SaveAs = SaveImageAs
-                DownloadImage(AlbumCoverURL, SaveAs)
+                DownloadImage(AlbumCoverURL, SaveImageAs)
+                ' From here on AlbumCoverURL names the local cover file, which the picture step
+                ' below reads and downloadComplete shows and then deletes.
+                AlbumCoverURL = SaveImageAs
                 Dim psi As New ProcessStartInfo(prog_dir & "mntge.xml")
                 Dim ConverterProcess As New Process
                 psi.WindowStyle = ProcessWindowStyle.Hidden
@@ -83,7 +83,7 @@ Partial Public Class Window1
             If AlbumCoverURL = "" Then
                 SaveImageAs = prog_dir & FILE_NAME
             Else
-                SaveImageAs = SaveAs
+                SaveImageAs = AlbumCoverURL
             End If
             ' With no cover URL, the default cover image in prog_dir must exist, or the error
             ' handler skips both writes.

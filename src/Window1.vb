@@ -337,7 +337,7 @@ ERR:
         End If
     End Function
     Private Function isUrlYoutube(ByVal url As String) As Boolean
-        isUrlYoutube = False
+        isUrlYoutube = Text.RegularExpressions.Regex.IsMatch(url, "(?i)^https?://(www\.)?youtube\.com/watch\?v=")
     End Function
     Private Sub searchSongsElse()
         Try
