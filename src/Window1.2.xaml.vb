@@ -9,9 +9,14 @@ Imports System.Windows.Media.Imaging
 Partial Public Class Window1
     Inherits Window
 
+    Private Const resPerPage As Integer = 50 'MAX FOR YOUTUBE is 50
+    ''' <summary>
+    ''' The page tokens that the last search answer carried, by the startIndex of their pages.
+    ''' </summary>
+    Private pageTokens As New Dictionary(Of Integer, String)
+
     Private Sub searchSongsYoutube()
         'Clear Results
-        Dim resPerPage As Integer = 50 'MAX FOR YOUTUBE is 50
         ResultsScrollViewer.ScrollToTop()
         ResultsScrollViewer.ScrollToLeftEnd()
         ResultsStackPanel.Children.Clear()
@@ -24,6 +29,7 @@ Partial Public Class Window1
         Dim StartURL As String
         Dim ApiKey As String = "YOUR_API_KEY"
         StartURL = "https://www.googleapis.com/youtube/v3/search?part=snippet&q=" & url & "&maxResults=" & resPerPage & "&type=video&key=" & ApiKey
+        If startIndex > 0 Then StartURL &= "&pageToken=" & Uri.EscapeDataString(pageTokens(startIndex))
         Dim wClient As Net.WebClient
         wClient = New Net.WebClient()
         Dim YTResults As String
@@ -31,6 +37,9 @@ Partial Public Class Window1
         Dim jss As New JavaScriptSerializer()
         Dim dict As Dictionary(Of String, Object) = jss.DeserializeObject(YTResults)
         Dim feed As Object = dict.Item("items")
+        pageTokens.Clear()
+        If dict.ContainsKey("nextPageToken") Then pageTokens(startIndex + resPerPage) = dict.Item("nextPageToken")
+        If dict.ContainsKey("prevPageToken") Then pageTokens(startIndex - resPerPage) = dict.Item("prevPageToken")
 
         Dim lastIndex As Object
         Dim i As Integer = startIndex 'Increment for table index count
@@ -187,7 +196,7 @@ Partial Public Class Window1
             MessageBox.Show("No results found. Try a different search.")
         End If
         'check if there is next page and enable next button
-        If feed.Length < resPerPage Then
+        If feed.Length < resPerPage Or Not dict.ContainsKey("nextPageToken") Then
             NextBt.IsEnabled = False
         Else
             NextBt.IsEnabled = True

@@ -181,16 +181,16 @@ Partial Public Class Window1
 #Region "Prev/Next/Back Buttons"
 
     Private Sub NextBt_Click(sender As Object, e As RoutedEventArgs) Handles NextBt.Click
-        startIndex += 20
+        startIndex += resPerPage
         BackBt.IsEnabled = True
         searchSongs()
     End Sub
 
     Private Sub BackBt_Click(sender As Object, e As RoutedEventArgs) Handles BackBt.Click
-        startIndex -= 20
+        startIndex -= resPerPage
         searchSongs()
 
-        If startIndex < 20 Then
+        If startIndex < resPerPage Then
             BackBt.IsEnabled = False
         End If
     End Sub

@@ -125,8 +125,8 @@ Partial Public Class Window1
         stopMp3()
 
         For i = 1 To downloadUrlArray.Length - 1
-
-
+            ' The end above is read once, and every removal shortens the list.
+            If i > downloadUrlArray.Length - 1 Then Exit For
 
             If DownCompleted(i) = True Then
 
@@ -346,7 +346,7 @@ Partial Public Class Window1
 
     Private Sub Window1_SizeChanged(ByVal sender As Object, ByVal e As System.Windows.SizeChangedEventArgs) Handles Me.SizeChanged
         On Error Resume Next
-        For i = startIndex To startIndex + 20
+        For i = startIndex To startIndex + resPerPage
             ResTitle(i).MaxWidth = ResultsStackPanel.ActualWidth - 300
         Next
     End Sub
