@@ -206,7 +206,7 @@ Partial Public Class Window1
                     Complete = True
                     Dim BytesRead As Double = 0
                     For i As Integer = 0 To THREAD_COUNT
-                        If dt(i).ThreadState = System.Threading.ThreadState.Running Then
+                        If dr(i).isRunning Then
                             Complete = False
                         End If
                         BytesRead = BytesRead + dr(i).BytesRead

@@ -135,7 +135,7 @@ ERR:
         If i = -1 Then i = searchArray(videoArray, "38")
         If i = -1 Then i = searchArray(videoArray, "18")
 
-        If i = -1 Then i = videoArray(0)
+        If i = -1 Then i = 0
         FindOptimumVideoFormat = i
     End Function
     ''' <summary>
