@@ -205,9 +205,14 @@ Partial Public Class Window1
         Dim id As Object = sender.Tag
         On Error Resume Next
         ' Only a finished download exists on disk to move. MoveFile with True overwrites a file
-        ' that already has the new name. DownPath is updated even when nothing was moved.
+        ' that already has the new name. When the move fails, DownPath keeps the file's path and
+        ' the box shows its name again.
         If DownCompleted(id) = True Then
             My.Computer.FileSystem.MoveFile(DownPath(id), System.IO.Path.GetDirectoryName(DownPath(id)) & "\" & sender.Text, True)
+        End If
+        If Err.Number <> 0 Then
+            sender.Text = System.IO.Path.GetFileName(DownPath(id))
+            Exit Sub
         End If
         DownPath(id) = System.IO.Path.GetDirectoryName(DownPath(id)) & "\" & sender.Text
 
@@ -301,6 +306,10 @@ Partial Public Class Window1
         'STOP PLAYING MP3!
         If CType(DownPlayBt(id).Content, Image).Source.ToString.IndexOf("stop.png") <> -1 Then
             stopMp3()
+            playMp3Id = -1
+        ElseIf playMp3Id > id Then
+            ' The playing row moves up one slot with the rows below the removed one.
+            playMp3Id -= 1
         End If
 
         'change the color and text of all the progress bars below the selected one
@@ -313,6 +322,11 @@ Partial Public Class Window1
             DownAlbum(index).Text = DownAlbum(index + 1).Text
             DownPath(index) = DownPath(index + 1)
             DownCompleted(index) = DownCompleted(index + 1)
+            DownTitle(index).IsEnabled = DownTitle(index + 1).IsEnabled
+            DownArtist(index).IsEnabled = DownArtist(index + 1).IsEnabled
+            DownAlbum(index).IsEnabled = DownAlbum(index + 1).IsEnabled
+            DownPlayBt(index).IsEnabled = DownPlayBt(index + 1).IsEnabled
+            CType(DownPlayBt(index).Content, Image).Source = CType(DownPlayBt(index + 1).Content, Image).Source
 
             'move color down
             DownGrid(index).Background = DownGrid(index + 1).Background

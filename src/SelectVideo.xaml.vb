@@ -23,6 +23,7 @@ Public Class SelectVideo
         AddHandler timer.Tick, Sub() onCountdown()
         timer.Interval = New TimeSpan(0, 0, 0, 1, 0)
         timer.Start()
+        AddHandler Me.Closed, Sub() timer.Stop()
 
         ' For "watch?v=abc123&t=5" the ID runs from after "v=" up to "&", giving "abc123". With no
         ' "&" it runs to the end of the string.

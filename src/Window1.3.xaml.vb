@@ -45,7 +45,7 @@ Partial Public Class Window1
     Public Function secsToTime(Seconds As Double) As String
         Dim iTime As TimeSpan
         iTime = TimeSpan.FromSeconds(Seconds)
-        secsToTime = String.Format("{0:D}:{1:D2}", iTime.Minutes, iTime.Seconds)
+        secsToTime = String.Format("{0:D}:{1:D2}", CInt(Fix(iTime.TotalMinutes)), iTime.Seconds)
     End Function
 
     Private Sub setProgress(sPanel As Object, value As Integer)
@@ -73,6 +73,7 @@ Partial Public Class Window1
     Private Sub stopMp3()
 
         Bass.BASS_ChannelStop(chan)
+        Bass.BASS_StreamFree(chan)
 
     End Sub
 

@@ -317,11 +317,12 @@ Partial Public Class Window1
     End Sub
 
     Public Sub ReadSettings()
+        Dim strmReader As StreamReader = Nothing
         Try
 
             Dim filename As String = "settings.txt"
             Dim fileStream As New FileStream(filename, FileMode.Open, FileAccess.Read)
-            Dim strmReader As New StreamReader(fileStream)
+            strmReader = New StreamReader(fileStream)
             If strmReader.ReadLine <> "MireVex 1.0" Then
 
                 MsgBox("Wrong settings file. Using defaults.")
@@ -341,6 +342,8 @@ Partial Public Class Window1
 
         Catch ex As Exception
 
+        Finally
+            If strmReader IsNot Nothing Then strmReader.Close()
         End Try
     End Sub
 

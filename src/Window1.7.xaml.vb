@@ -118,6 +118,8 @@ Partial Public Class Window1
 
             'Catch when ID3v1 tag was not found. Exit then from sub.
 NoID3v1Tag:
+            ' An error before the dispose above would leave the cover file locked.
+            If bm IsNot Nothing Then bm.Dispose()
 
         End Sub
 
@@ -194,8 +196,8 @@ noResult2:
 
         ''' <summary>
         ''' Removes everything from the first d1 to the last d2, both included. For example
-        ''' "a(b)c(d)e" with "(" and ")" gives "ae". If either mark is missing, s comes back
-        ''' unchanged, because InStr returns 0.
+        ''' "a(b)c(d)e" with "(" and ")" gives "ae". If either mark is missing, or the last d2
+        ''' comes before the first d1, s comes back unchanged.
         ''' </summary>
         Public Function removeTextInside(ByVal s As String, ByVal d1 As String, ByVal d2 As String) As String
             Dim myResult As String
@@ -205,7 +207,7 @@ noResult2:
             If ii Then
                 Dim ij As Long = InStrRev(s, d2)
 
-                If ij Then
+                If ij > ii Then
                     myResult = Mid(s, ii, (ij - ii) + 1)
                     f = f.Replace(myResult, "")
                 End If
@@ -282,7 +284,8 @@ noResult:
 
 
         ''' <summary>
-        ''' Errors are not caught here. They reach the caller's handler.
+        ''' Errors are not caught here. They reach the caller's handler, after the response and the
+        ''' image are released.
         ''' </summary>
         Private Sub DownloadImage(ByVal URL As String, ByVal SaveAs As String)
 
@@ -297,14 +300,18 @@ noResult:
             myWebRequest = System.Net.WebRequest.Create(URL)
 
             myWebResponse = myWebRequest.GetResponse()
+            Try
+                ResponseStream = myWebResponse.GetResponseStream()
 
-            ResponseStream = myWebResponse.GetResponseStream()
+                myImageFromUrl = System.Drawing.Image.FromStream(ResponseStream)
 
-            myImageFromUrl = System.Drawing.Image.FromStream(ResponseStream)
-
-            myImageFromUrl.Save(SaveAs)
-            ResponseStream.Flush()
-            ResponseStream.Close()
+                myImageFromUrl.Save(SaveAs)
+                ResponseStream.Flush()
+                ResponseStream.Close()
+            Finally
+                myWebResponse.Close()
+                If myImageFromUrl IsNot Nothing Then myImageFromUrl.Dispose()
+            End Try
 
         End Sub
 
@@ -353,7 +360,9 @@ noResult:
             psi.Arguments = "-i " & """" & inFilename & """" & " -y -qscale 5 " & x & " " & """" & ToFilename & """"
 
 
-            Process.Start(psi).WaitForExit()
+            Dim exe As Process = Process.Start(psi)
+            exe.WaitForExit()
+            exe.Close()
 
             Return
 
@@ -373,6 +382,7 @@ noResult:
 
             ' ContentLength is -1 when the server sends no length.
             fsize = WebResp.ContentLength()
+            WebResp.Close()
 
             Return fsize
         End Function
@@ -464,6 +474,7 @@ noResult:
         Public Function DownloadRange() As Boolean
             Dim myStream As Stream
             Dim myResponse As Net.HttpWebResponse
+            Dim fs As FileStream
 
             Try
                 Dim myRequest As Net.HttpWebRequest = Net.HttpWebRequest.Create(URL)
@@ -482,7 +493,7 @@ noResult:
                 ReDim buffer(0 To 4096) '4kb buffer
 
                 ' OpenWrite does not truncate, so SaveAs must not already hold a longer file.
-                Dim fs As FileStream = IO.File.OpenWrite(SaveAs)
+                fs = IO.File.OpenWrite(SaveAs)
 
                 Me.Success = True
 
@@ -505,6 +516,9 @@ noResult:
 
                 Return False
             Finally
+                If Not IsNothing(fs) Then
+                    fs.Close()
+                End If
                 If Not IsNothing(myStream) Then
                     myStream.Close()
                 End If

@@ -181,6 +181,7 @@ ERR:
         Dim exe As Process = Process.Start(startInfo)
         ' This blocks until the converter exits, so callers can use the output file right after.
         exe.WaitForExit()
+        exe.Close()
     End Sub
 
     Public Sub downloadComplete(ByVal slot As Integer)

@@ -69,7 +69,7 @@ Partial Public Class Window1
     Private loadingUri = New Uri("pack://application:,,,/MireVex;component/Images/loading.png")
     Private convertingUri = New Uri("pack://application:,,,/MireVex;component/Images/stripe.png")
     Private ID3Uri = New Uri("pack://application:,,,/MireVex;component/Images/stripe2.png")
-    Private defaultCoverUri = New Uri("file://default-cdcover.jpg")
+    Private defaultCoverUri = New Uri(AppPath & "default-cdcover.jpg")
     Private downloadUrlQueue As New List(Of String)()
     Private downloadUrlArray As String()
     Private startIndex As Integer
@@ -195,9 +195,12 @@ Partial Public Class Window1
                 Case Else
 
                     Dim video As New SelectVideo
+                    ' Rows without an itag are not listed, so each list entry keeps its token row.
+                    Dim listedRows As New List(Of Integer)
                     For i = 0 To UBound(token2)
                         If token2(i, 0) <> "" Then
                             video.VideoLB.Items.Add(videoIDtoDescription(token2(i, 0)))
+                            listedRows.Add(i)
                         End If
                     Next
                     ' Preselects the first format so a selection already exists when the dialog
@@ -208,7 +211,7 @@ Partial Public Class Window1
                     ' ShowDialog is modal, so the selected index below is read only after the user
                     ' closes the dialog.
                     video.ShowDialog()
-                    s = video.VideoLB.SelectedIndex
+                    s = listedRows(video.VideoLB.SelectedIndex)
                     YoutubeVideo = token2(s, 0) & "|" & token2(s, 1)
             End Select
 

@@ -83,9 +83,9 @@ Namespace My
             Private Shared s_WindowBeingCreated As Global.System.Collections.Hashtable
             ''' <summary>
             ''' Returns Instance unchanged when it already exists. Otherwise it records T as under
-            ''' construction on this thread and builds a new T. A later request for a type already
-            ''' recorded throws InvalidOperationException, so a window constructor that reads its
-            ''' own My.Windows property cannot recurse.
+            ''' construction on this thread while it builds a new T. A request for T during that
+            ''' build throws InvalidOperationException, so a window constructor that reads its own
+            ''' My.Windows property cannot recurse.
             ''' </summary>
             <Global.System.Diagnostics.DebuggerHidden()> _
             Private Shared Function Create__Instance__(Of T As {New, Global.System.Windows.Window})(ByVal Instance As T) As T
@@ -101,7 +101,11 @@ Namespace My
                     ' ContainsKey check above reports that case as InvalidOperationException
                     ' instead.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return Instance
                 End If
