@@ -1,4 +1,0 @@
-Partial Public Class Window1
-    Inherits System.Windows.Window
-
-End Class
