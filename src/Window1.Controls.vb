@@ -305,7 +305,7 @@ Partial Public Class Window1
 
     Public Sub DownloadThread(freeSlot As Integer, VideoCode As String, pageURL As String, SaveAs As String, Artist As String, SongTitle As String, VideoTitle As String)
         Dim MyDownloadRef = MyDownload(freeSlot)
-        Dim testThread As New Thread(Sub() MyDownloadRef.DownloadSegmented())
+        Dim downloadWorker As New Thread(Sub() MyDownloadRef.DownloadSegmented())
 
         MyDownload(freeSlot).Serial = Serial
 
@@ -317,7 +317,7 @@ Partial Public Class Window1
         MyDownload(freeSlot).VideoTitle = VideoTitle
         MyDownload(freeSlot).Album = ""
         MyDownload(freeSlot).AlbumCoverURL = ""
-        testThread.Start()
+        downloadWorker.Start()
     End Sub
 
 End Class

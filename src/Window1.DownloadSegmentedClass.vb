@@ -138,7 +138,7 @@ Partial Public Class Window1
                 isComplete = False
                 isDownloading = True
 
-                Dim THREAD_COUNT = 4
+                Dim LAST_THREAD = 4
 
                 'STEP 1. GET HIGH QUALITY VIDEO LINK USING MQBACKGROUND
 
@@ -167,7 +167,7 @@ Partial Public Class Window1
                 End If
 
 
-                ' Five parts, because the loop runs 0 To THREAD_COUNT inclusive. For FileSize
+                ' Five parts, because the loop runs 0 To LAST_THREAD inclusive. For FileSize
                 ' 1003, PartSize is 201, giving ranges 0-200, 201-401, 402-602, 603-803 and
                 ' 804-1002.
                 Dim PartSize As Integer = Math.Ceiling(FileSize / 5)
@@ -176,19 +176,19 @@ Partial Public Class Window1
                     Return False
                 End If
 
-                ' Arrays declared with THREAD_COUNT as the upper bound hold indexes 0 to 4, so
+                ' Arrays declared with LAST_THREAD as the upper bound hold indexes 0 to 4, so
                 ' five ranges. The 5 passed to JoinFile must match this count.
-                Dim dr(THREAD_COUNT) As DownloadRangeClass
-                Dim dt(THREAD_COUNT) As Thread
+                Dim dr(LAST_THREAD) As DownloadRangeClass
+                Dim dt(LAST_THREAD) As Thread
 
                 Dim sb As Integer = 0
-                For i As Integer = 0 To THREAD_COUNT
+                For i As Integer = 0 To LAST_THREAD
                     dr(i) = New DownloadRangeClass
                     dt(i) = New Thread(AddressOf dr(i).DownloadRange)
                     dr(i).URL = URL
                     dr(i).StartByte = sb
                     dr(i).EndByte = sb + PartSize - 1
-                    If i = THREAD_COUNT Then
+                    If i = LAST_THREAD Then
                         ' The last part always ends at FileSize - 1, so the rounding up in
                         ' PartSize never asks for bytes past the end of the file.
                         dr(i).EndByte = FileSize - 1
@@ -205,7 +205,7 @@ Partial Public Class Window1
                 Do
                     Complete = True
                     Dim BytesRead As Double = 0
-                    For i As Integer = 0 To THREAD_COUNT
+                    For i As Integer = 0 To LAST_THREAD
                         If dr(i).isRunning Then
                             Complete = False
                         End If
@@ -227,7 +227,7 @@ Partial Public Class Window1
                     downloadSegmentedComplete()
                     isComplete = True
                 Else
-                    For i As Integer = 0 To THREAD_COUNT
+                    For i As Integer = 0 To LAST_THREAD
                         dr(i).Success = False
                     Next
                     Percent = 0

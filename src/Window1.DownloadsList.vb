@@ -15,9 +15,9 @@ Partial Public Class Window1
     Private Sub addToDownload(ByVal id As Integer)
 
         ' The new row's index equals the current row count, so each ReDim Preserve grows every
-        ' array by one. Example: rows 0..2 exist, pageNum is 3, and the arrays get upper bound 3.
+        ' array by one. Example: rows 0..2 exist, downIndex is 3, and the arrays get upper bound 3.
         ' After a removal, the next add reuses the freed last index.
-        Dim pageNum As Object = If(downloadUrlArray Is Nothing, 0, downloadUrlArray.Count)    'get page number
+        Dim downIndex As Object = If(downloadUrlArray Is Nothing, 0, downloadUrlArray.Count)
         downloadUrlQueue.Add(ResURL(id))    'add file to download queue
 
         '''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -26,118 +26,118 @@ Partial Public Class Window1
         Dim objectHeight As Integer = 24
         ' These arrays are parallel: one index addresses one row in all of them. They must always
         ' be resized together.
-        ReDim Preserve downloadUrlArray(pageNum)
-        ReDim Preserve DownFilename(pageNum)
-        ReDim Preserve DownTitle(pageNum)
-        ReDim Preserve DownArtist(pageNum)
-        ReDim Preserve DownAlbum(pageNum)
-        ReDim Preserve DownGrid(pageNum)
-        ReDim Preserve DownRemoveBt(pageNum)
-        ReDim Preserve DownPlayBt(pageNum)
-        ReDim Preserve DownPath(pageNum)
-        ReDim Preserve DownCompleted(pageNum)
-        ReDim Preserve DownAlbumCover(pageNum)
+        ReDim Preserve downloadUrlArray(downIndex)
+        ReDim Preserve DownFilename(downIndex)
+        ReDim Preserve DownTitle(downIndex)
+        ReDim Preserve DownArtist(downIndex)
+        ReDim Preserve DownAlbum(downIndex)
+        ReDim Preserve DownGrid(downIndex)
+        ReDim Preserve DownRemoveBt(downIndex)
+        ReDim Preserve DownPlayBt(downIndex)
+        ReDim Preserve DownPath(downIndex)
+        ReDim Preserve DownCompleted(downIndex)
+        ReDim Preserve DownAlbumCover(downIndex)
 
 
-        downloadUrlArray(pageNum) = ResURL(id)  ' add file URL to download list
-        DownFilename(pageNum) = New TextBox
-        DownFilename(pageNum).MaxWidth = 200 'make filename 200 pixels /avoid tooltip 
+        downloadUrlArray(downIndex) = ResURL(id)  ' add file URL to download list
+        DownFilename(downIndex) = New TextBox
+        DownFilename(downIndex).MaxWidth = 200 'make filename 200 pixels /avoid tooltip 
 
         Dim titleFileName As String = ToFileName(Convert.ToString(ResTitle(id).ToolTip))
         ' The extension comes from the selected ComboBoxItem's name, for example "Song" with mp3
         ' gives "Song.mp3". "AsIs" leaves the title without an extension.
-        DownFilename(pageNum).Text = titleFileName & "." & audioFormatCB.SelectedItem.name
+        DownFilename(downIndex).Text = titleFileName & "." & audioFormatCB.SelectedItem.name
         If audioFormatCB.SelectedItem.name = "AsIs" Then
-            DownFilename(pageNum).Text = titleFileName
+            DownFilename(downIndex).Text = titleFileName
         End If
 
         ' The path is fixed when the row is queued. Renaming later changes only the file part.
-        DownPath(pageNum) = SaveFolderTB.Text & "\" & DownFilename(pageNum).Text
-        DownCompleted(pageNum) = False
-        DownTitle(pageNum) = New TextBox
-        DownTitle(pageNum).Text = ""
-        DownArtist(pageNum) = New TextBox
-        DownArtist(pageNum).Text = ""
-        DownAlbum(pageNum) = New TextBox
-        DownAlbum(pageNum).Text = ""
+        DownPath(downIndex) = SaveFolderTB.Text & "\" & DownFilename(downIndex).Text
+        DownCompleted(downIndex) = False
+        DownTitle(downIndex) = New TextBox
+        DownTitle(downIndex).Text = ""
+        DownArtist(downIndex) = New TextBox
+        DownArtist(downIndex).Text = ""
+        DownAlbum(downIndex) = New TextBox
+        DownAlbum(downIndex).Text = ""
 
-        DownFilename(pageNum).Height = objectHeight
-        DownTitle(pageNum).Height = objectHeight
-        DownArtist(pageNum).Height = objectHeight
-        DownAlbum(pageNum).Height = objectHeight
+        DownFilename(downIndex).Height = objectHeight
+        DownTitle(downIndex).Height = objectHeight
+        DownArtist(downIndex).Height = objectHeight
+        DownAlbum(downIndex).Height = objectHeight
 
         ' Handlers find their row only through Tag, which is used to index the parallel arrays.
-        DownFilename(pageNum).Tag = pageNum
-        DownTitle(pageNum).Tag = pageNum
-        DownArtist(pageNum).Tag = pageNum
-        DownAlbum(pageNum).Tag = pageNum
+        DownFilename(downIndex).Tag = downIndex
+        DownTitle(downIndex).Tag = downIndex
+        DownArtist(downIndex).Tag = downIndex
+        DownAlbum(downIndex).Tag = downIndex
 
-        AddHandler DownFilename(pageNum).LostFocus, AddressOf editFilename
-        AddHandler DownAlbum(pageNum).LostFocus, AddressOf editID3Tag
-        AddHandler DownTitle(pageNum).LostFocus, AddressOf editID3Tag
-        AddHandler DownArtist(pageNum).LostFocus, AddressOf editID3Tag
+        AddHandler DownFilename(downIndex).LostFocus, AddressOf editFilename
+        AddHandler DownAlbum(downIndex).LostFocus, AddressOf editID3Tag
+        AddHandler DownTitle(downIndex).LostFocus, AddressOf editID3Tag
+        AddHandler DownArtist(downIndex).LostFocus, AddressOf editID3Tag
 
         'color the background semi-transparent white
         Dim bgBrush As SolidColorBrush = New SolidColorBrush(Color.FromArgb(128, 255, 255, 255))
 
-        DownFilename(pageNum).Background = bgBrush
-        DownTitle(pageNum).Background = bgBrush
-        DownArtist(pageNum).Background = bgBrush
-        DownAlbum(pageNum).Background = bgBrush
+        DownFilename(downIndex).Background = bgBrush
+        DownTitle(downIndex).Background = bgBrush
+        DownArtist(downIndex).Background = bgBrush
+        DownAlbum(downIndex).Background = bgBrush
 
         ' Tag fields start disabled, since no file exists yet to write tags into.
-        DownTitle(pageNum).IsEnabled = False 'disable mp3 tag label
-        DownArtist(pageNum).IsEnabled = False 'disable mp3 tag label
-        DownAlbum(pageNum).IsEnabled = False 'disable mp3 tag label
+        DownTitle(downIndex).IsEnabled = False 'disable mp3 tag label
+        DownArtist(downIndex).IsEnabled = False 'disable mp3 tag label
+        DownAlbum(downIndex).IsEnabled = False 'disable mp3 tag label
 
         '''CREATE REMOVE DOWNLOAD WIDGET
-        DownRemoveBt(pageNum) = New Button()
-        DownRemoveBt(pageNum).Content = "x"
-        DownRemoveBt(pageNum).Height = 18
-        DownRemoveBt(pageNum).Width = 22
-        DownRemoveBt(pageNum).FontSize = 10
-        DownRemoveBt(pageNum).Padding = New Thickness(0, 0, 0, 0)
-        DownRemoveBt(pageNum).BorderBrush = New SolidColorBrush(Color.FromArgb(50, 120, 120, 120))
-        DownRemoveBt(pageNum).Tag = pageNum
+        DownRemoveBt(downIndex) = New Button()
+        DownRemoveBt(downIndex).Content = "x"
+        DownRemoveBt(downIndex).Height = 18
+        DownRemoveBt(downIndex).Width = 22
+        DownRemoveBt(downIndex).FontSize = 10
+        DownRemoveBt(downIndex).Padding = New Thickness(0, 0, 0, 0)
+        DownRemoveBt(downIndex).BorderBrush = New SolidColorBrush(Color.FromArgb(50, 120, 120, 120))
+        DownRemoveBt(downIndex).Tag = downIndex
         '''CREATE DOWNLOAD ALBUM COVER WIDGET
-        DownAlbumCover(pageNum) = New Image
-        DownAlbumCover(pageNum).Source = ResThumbnail(id).Source
-        DownAlbumCover(pageNum).Stretch = Stretch.UniformToFill
-        DownAlbumCover(pageNum).Width = 60
-        DownAlbumCover(pageNum).Height = 45
-        DownAlbumCover(pageNum).HorizontalAlignment = HorizontalAlignment.Center
-        DownAlbumCover(pageNum).VerticalAlignment = VerticalAlignment.Center
-        DownAlbumCover(pageNum).Tag = pageNum
+        DownAlbumCover(downIndex) = New Image
+        DownAlbumCover(downIndex).Source = ResThumbnail(id).Source
+        DownAlbumCover(downIndex).Stretch = Stretch.UniformToFill
+        DownAlbumCover(downIndex).Width = 60
+        DownAlbumCover(downIndex).Height = 45
+        DownAlbumCover(downIndex).HorizontalAlignment = HorizontalAlignment.Center
+        DownAlbumCover(downIndex).VerticalAlignment = VerticalAlignment.Center
+        DownAlbumCover(downIndex).Tag = downIndex
 
         '''CREATE PLAY SONG A PREVIEW WIDGET
-        AddHandler DownAlbumCover(pageNum).MouseLeftButtonDown, AddressOf DownAlbumCover_Click
-        AddHandler DownRemoveBt(pageNum).Click, AddressOf DownRemoveBt_Click
+        AddHandler DownAlbumCover(downIndex).MouseLeftButtonDown, AddressOf DownAlbumCover_Click
+        AddHandler DownRemoveBt(downIndex).Click, AddressOf DownRemoveBt_Click
 
-        DownPlayBt(pageNum) = New Button
+        DownPlayBt(downIndex) = New Button
 
         Dim albumBt As New Image
         albumBt.Source = New System.Windows.Media.Imaging.BitmapImage(previewUri)
-        DownPlayBt(pageNum).Content = albumBt
-        DownPlayBt(pageNum).Height = 22
-        DownPlayBt(pageNum).Width = 22
-        DownPlayBt(pageNum).Background = Brushes.Transparent
-        DownPlayBt(pageNum).BorderBrush = Brushes.Transparent
-        DownPlayBt(pageNum).Tag = pageNum
-        DownPlayBt(pageNum).IsEnabled = False
-        AddHandler DownPlayBt(pageNum).Click, AddressOf DownPlayBt_Click
+        DownPlayBt(downIndex).Content = albumBt
+        DownPlayBt(downIndex).Height = 22
+        DownPlayBt(downIndex).Width = 22
+        DownPlayBt(downIndex).Background = Brushes.Transparent
+        DownPlayBt(downIndex).BorderBrush = Brushes.Transparent
+        DownPlayBt(downIndex).Tag = downIndex
+        DownPlayBt(downIndex).IsEnabled = False
+        AddHandler DownPlayBt(downIndex).Click, AddressOf DownPlayBt_Click
         ''' CREATE DOWNLOAD GRID ELEMENT
-        DownGrid(pageNum) = New Grid
-        DownGrid(pageNum).ShowGridLines = False
-        DownGrid(pageNum).Height = 50
+        DownGrid(downIndex) = New Grid
+        DownGrid(downIndex).ShowGridLines = False
+        DownGrid(downIndex).Height = 50
 
         'define header gradient box
-        Dim G2 = New LinearGradientBrush()
-        G2.StartPoint = New Point(0.5, 0)
-        G2.EndPoint = New Point(0.5, 1)
-        G2.GradientStops.Add(New GradientStop(Colors.White, 0))
-        G2.GradientStops.Add(New GradientStop(Colors.WhiteSmoke, 1))
+        Dim rowBrush = New LinearGradientBrush()
+        rowBrush.StartPoint = New Point(0.5, 0)
+        rowBrush.EndPoint = New Point(0.5, 1)
+        rowBrush.GradientStops.Add(New GradientStop(Colors.White, 0))
+        rowBrush.GradientStops.Add(New GradientStop(Colors.WhiteSmoke, 1))
 
-        DownGrid(pageNum).Background = G2
+        DownGrid(downIndex).Background = rowBrush
 
         'define relative column widths for header grid
         Dim DownCol1 = New ColumnDefinition()
@@ -157,32 +157,32 @@ Partial Public Class Window1
         DownCol6.Width = New GridLength(60)
         DownCol7.Width = New GridLength(60)
 
-        DownGrid(pageNum).ColumnDefinitions.Add(DownCol1)
-        DownGrid(pageNum).ColumnDefinitions.Add(DownCol2)
-        DownGrid(pageNum).ColumnDefinitions.Add(DownCol3)
-        DownGrid(pageNum).ColumnDefinitions.Add(DownCol4)
-        DownGrid(pageNum).ColumnDefinitions.Add(DownCol5)
-        DownGrid(pageNum).ColumnDefinitions.Add(DownCol6)
-        DownGrid(pageNum).ColumnDefinitions.Add(DownCol7)
+        DownGrid(downIndex).ColumnDefinitions.Add(DownCol1)
+        DownGrid(downIndex).ColumnDefinitions.Add(DownCol2)
+        DownGrid(downIndex).ColumnDefinitions.Add(DownCol3)
+        DownGrid(downIndex).ColumnDefinitions.Add(DownCol4)
+        DownGrid(downIndex).ColumnDefinitions.Add(DownCol5)
+        DownGrid(downIndex).ColumnDefinitions.Add(DownCol6)
+        DownGrid(downIndex).ColumnDefinitions.Add(DownCol7)
 
-        Grid.SetColumn(DownRemoveBt(pageNum), 0)
-        Grid.SetColumn(DownPlayBt(pageNum), 1)
-        Grid.SetColumn(DownAlbumCover(pageNum), 2)
-        Grid.SetColumn(DownFilename(pageNum), 3)
-        Grid.SetColumn(DownArtist(pageNum), 4)
-        Grid.SetColumn(DownTitle(pageNum), 5)
-        Grid.SetColumn(DownAlbum(pageNum), 6)
-        Grid.SetColumn(DownAlbum(pageNum), 7)
+        Grid.SetColumn(DownRemoveBt(downIndex), 0)
+        Grid.SetColumn(DownPlayBt(downIndex), 1)
+        Grid.SetColumn(DownAlbumCover(downIndex), 2)
+        Grid.SetColumn(DownFilename(downIndex), 3)
+        Grid.SetColumn(DownArtist(downIndex), 4)
+        Grid.SetColumn(DownTitle(downIndex), 5)
+        Grid.SetColumn(DownAlbum(downIndex), 6)
+        Grid.SetColumn(DownAlbum(downIndex), 7)
 
-        DownGrid(pageNum).Children.Add(DownRemoveBt(pageNum))
-        DownGrid(pageNum).Children.Add(DownPlayBt(pageNum))
-        DownGrid(pageNum).Children.Add(DownAlbumCover(pageNum))
-        DownGrid(pageNum).Children.Add(DownFilename(pageNum))
-        DownGrid(pageNum).Children.Add(DownArtist(pageNum))
-        DownGrid(pageNum).Children.Add(DownTitle(pageNum))
-        DownGrid(pageNum).Children.Add(DownAlbum(pageNum))
+        DownGrid(downIndex).Children.Add(DownRemoveBt(downIndex))
+        DownGrid(downIndex).Children.Add(DownPlayBt(downIndex))
+        DownGrid(downIndex).Children.Add(DownAlbumCover(downIndex))
+        DownGrid(downIndex).Children.Add(DownFilename(downIndex))
+        DownGrid(downIndex).Children.Add(DownArtist(downIndex))
+        DownGrid(downIndex).Children.Add(DownTitle(downIndex))
+        DownGrid(downIndex).Children.Add(DownAlbum(downIndex))
 
-        DownloadsStackPanel.Children.Add(DownGrid(pageNum))
+        DownloadsStackPanel.Children.Add(DownGrid(downIndex))
 
     End Sub
 

@@ -180,7 +180,7 @@ Partial Public Class Window1
 
     End Sub
 
-    Private Sub MenuBuy_Help(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuBuy.Click
+    Private Sub MenuBuy_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuBuy.Click
         Process.Start("http://www.videotool.example/buy.asp?refID=program")
     End Sub
 

@@ -223,23 +223,23 @@ Partial Public Class Window1
 
     End Sub
     Private Sub ResDownloadBt_Click(sender As Object, e As RoutedEventArgs)
-        Dim Tag
+        Dim resIndex
         Try 'if left mousebutton is pressed twice on one of the download buttons just end the function
             ' Events that are not mouse events fail the cast. The exception is swallowed and the
             ' toggle goes ahead.
             If CType(e, MouseButtonEventArgs).ClickCount > 1 Then Exit Sub
         Catch ex As Exception
         End Try
-        Tag = sender.Tag
+        resIndex = sender.Tag
         ' Clicking a result toggles it: add when its URL is not queued, otherwise remove.
-        If Not downloadUrlArray.Contains(ResURL(Tag)) Then 'If is not queued
+        If Not downloadUrlArray.Contains(ResURL(resIndex)) Then 'If is not queued
             'Add download to list otherwise remove it from list
-            addToDownload(Tag)
+            addToDownload(resIndex)
             'Button changes
-            ResGrid(Tag).Background = New System.Windows.Media.SolidColorBrush(Color.FromArgb(128, 255, 255, 150))
-            ResTitle(Tag).FontWeight = System.Windows.FontWeights.Bold
-            ResDuration(Tag).FontWeight = System.Windows.FontWeights.Bold
-            ResDownloadBt(Tag).Content = "Pending..."
+            ResGrid(resIndex).Background = New System.Windows.Media.SolidColorBrush(Color.FromArgb(128, 255, 255, 150))
+            ResTitle(resIndex).FontWeight = System.Windows.FontWeights.Bold
+            ResDuration(resIndex).FontWeight = System.Windows.FontWeights.Bold
+            ResDownloadBt(resIndex).Content = "Pending..."
             ' Lets pending messages run so the "Pending..." state can appear before
             ' triggerDownload starts.
             Windows.Forms.Application.DoEvents()
@@ -250,25 +250,25 @@ Partial Public Class Window1
                 myNagWin.ShowDialog()
             End If
         Else
-            removeFromResList(ResURL(Tag))
+            removeFromResList(ResURL(resIndex))
         End If
         e.Handled = True
     End Sub
     Private Sub removeFromResList(ByVal url As String)
-        Dim huma As Boolean = False
+        Dim inSlot As Boolean = False
         Dim j
         Dim tempTag As Integer
         For j = 0 To 2 'maximum array downloads is 3, so dont alter
             ' A URL already in one of the three slots is stopped by clearing its flags, not by
             ' removal from the queue.
             If MyDownload(j).pageURL = url Then
-                huma = True
+                inSlot = True
                 MyDownload(j).Success = False
                 MyDownload(j).isDownloading = False
             End If
         Next
         ' Only a URL that has not started yet is taken out of downloadUrlQueue.
-        If Not huma Then
+        If Not inSlot Then
             downloadUrlQueue.Remove(url) 'remove url from the download list and the queue does the rest
         End If
         'stop control change while downloading, if page changes and/or delete results

@@ -124,10 +124,10 @@ NoID3v1Tag:
         End Sub
 
         ''' <summary>
-        ''' Any error jumps to noResult2. Fields already set by then keep their new values.
+        ''' Any error jumps to noResult. Fields already set by then keep their new values.
         ''' </summary>
         Private Sub queryLastFm()
-            On Error GoTo noResult2
+            On Error GoTo noResult
 
             Dim client As New System.Net.WebClient()
             Dim searchurl As String = VideoTitle.ToString.Trim
@@ -143,8 +143,8 @@ NoID3v1Tag:
             searchurl = searchurl.Replace("%2b", "+")
             Dim lastfm As String = "http://www.last.fm/search?q=" & searchurl & "&type=track"
 
-            Dim steam As System.IO.Stream = client.OpenRead(lastfm)
-            Dim sreader As New StreamReader(steam)
+            Dim pageStream As System.IO.Stream = client.OpenRead(lastfm)
+            Dim sreader As New StreamReader(pageStream)
 
             Dim buffer As String = sreader.ReadToEnd()
 
@@ -158,8 +158,8 @@ NoID3v1Tag:
             End If
 
 
-            steam = client.OpenRead(lastfm)
-            sreader = New StreamReader(steam)
+            pageStream = client.OpenRead(lastfm)
+            sreader = New StreamReader(pageStream)
             buffer = sreader.ReadToEnd()
 
             'SONGNAME
@@ -190,7 +190,7 @@ NoID3v1Tag:
             End If
 
             Exit Sub
-noResult2:
+noResult:
 
         End Sub
 
@@ -217,7 +217,7 @@ noResult2:
         End Function
 
 
-        Private Sub queryMusicBraiz()
+        Private Sub queryMusicBrainz()
             On Error GoTo noResult
 
             Dim client As New System.Net.WebClient()
@@ -232,8 +232,8 @@ noResult2:
             End If
 
             musicbrainz &= "&type=track&limit=1&handlearguments=1"
-            Dim steam As System.IO.Stream = client.OpenRead(musicbrainz)
-            Dim sreader As New StreamReader(steam)
+            Dim pageStream As System.IO.Stream = client.OpenRead(musicbrainz)
+            Dim sreader As New StreamReader(pageStream)
 
             Dim buffer As String = sreader.ReadToEnd()
 
@@ -268,8 +268,8 @@ noResult2:
             End If
 
             'Cover
-            steam = client.OpenRead(musicbrainz)
-            sreader = New StreamReader(steam)
+            pageStream = client.OpenRead(musicbrainz)
+            sreader = New StreamReader(pageStream)
             buffer = sreader.ReadToEnd()
 
             startIndex = buffer.IndexOf("<img class=""asin""")
@@ -332,24 +332,24 @@ noResult:
 
         Private Sub ConvertSegmentedAudio(ByVal inFilename As String, ByVal ToFilename As String, ByVal ext As String)
 
-            Dim x As String = "-ab 192k"
+            Dim param As String = "-ab 192k"
             ' -vn drops the video stream for audio targets. An unknown extension gets no extra
             ' options.
             Select Case ext
                 Case ".mp3"
-                    x = "-vn -ab 192k"
+                    param = "-vn -ab 192k"
                 Case ".m4a"
-                    x = "-vn -acodec aac -strict experimental -ab 192k"
+                    param = "-vn -acodec aac -strict experimental -ab 192k"
                 Case ".aac"
-                    x = "-vn -acodec aac -strict experimental -ab 192k"
+                    param = "-vn -acodec aac -strict experimental -ab 192k"
                 Case ".wma"
-                    x = "-vn -acodec wmav2 -ab 192k"
+                    param = "-vn -acodec wmav2 -ab 192k"
                 Case ".wav"
-                    x = "-vn "
+                    param = "-vn "
                 Case ".mpeg"
-                    x = "-vcodec mpeg2video "
+                    param = "-vcodec mpeg2video "
                 Case Else
-                    x = ""
+                    param = ""
             End Select
 
             Dim psi As New ProcessStartInfo(prog_dir & "cnlayout.xml")
@@ -357,7 +357,7 @@ noResult:
             psi.WindowStyle = ProcessWindowStyle.Hidden
             psi.UseShellExecute = False
             psi.CreateNoWindow = True
-            psi.Arguments = "-i " & """" & inFilename & """" & " -y -qscale 5 " & x & " " & """" & ToFilename & """"
+            psi.Arguments = "-i " & """" & inFilename & """" & " -y -qscale 5 " & param & " " & """" & ToFilename & """"
 
 
             Dim exe As Process = Process.Start(psi)

@@ -94,7 +94,7 @@ Partial Public Class Window1
         End Select
         videoIDtoDescription = vidformat
     End Function
-    Private Sub OpenReadCallback2(ByVal sender As Object, ByVal e As System.Net.OpenReadCompletedEventArgs)
+    Private Sub OpenReadCallback(ByVal sender As Object, ByVal e As System.Net.OpenReadCompletedEventArgs)
 
         Dim Arg As Array
         ' Reading e.Result throws when the request failed, which sends control to ERR. There the

@@ -127,14 +127,14 @@ Partial Public Class Window1
     End Sub
 
     ''' <summary>
-    ''' Starts fetching the page without blocking. The result arrives later in OpenReadCallback2.
+    ''' Starts fetching the page without blocking. The result arrives later in OpenReadCallback.
     ''' </summary>
     Private Sub downloadVideo(ByVal url As String, ByVal freeSlot As Integer, ByVal Preview As Boolean)
         Dim client As New WebClient()
         Dim u As New Uri(url)
-        AddHandler client.OpenReadCompleted, AddressOf OpenReadCallback2
+        AddHandler client.OpenReadCompleted, AddressOf OpenReadCallback
         ' OpenReadAsync hands this array back as the user state of OpenReadCompleted, so
-        ' OpenReadCallback2 relies on this order: url, slot, preview flag.
+        ' OpenReadCallback relies on this order: url, slot, preview flag.
         Dim state As Object() = New Object(3) {}
         state(0) = url
         state(1) = freeSlot
@@ -167,7 +167,7 @@ Partial Public Class Window1
             Dim token() As Object = YoutubeVideo.Split(",")
             ' Holds one row per comma-separated format entry. Column 0 is the itag and column 1 is
             ' a second field that stays empty.
-            Dim token2(UBound(token), 1)
+            Dim formats(UBound(token), 1)
             i = 0
             YoutubeVideo = ""
             For x As Integer = 0 To UBound(token)
@@ -179,9 +179,9 @@ Partial Public Class Window1
                 token(x) += "\u0026"
                 itag = FindInText(1, token(x).ToString, "itag=", "\u0026")
                 s0 = ""
-                token2(i, 0) = itag
-                token2(i, 1) = s0
-                YoutubeVideo += token2(i, 0) & "|" & token2(i, 1) & ","
+                formats(i, 0) = itag
+                formats(i, 1) = s0
+                YoutubeVideo += formats(i, 0) & "|" & formats(i, 1) & ","
                 i += 1
             Next
             ' Drops the trailing comma left by the loop above.
@@ -191,15 +191,15 @@ Partial Public Class Window1
             ' other target shows the quality dialog.
             Select Case MyDownload(freeSlot).audioFormat
                 Case ".mp3", ".wma", ".m4a", ".aac", ".wav"
-                    s = FindOptimumVideoFormat(token2)
+                    s = FindOptimumVideoFormat(formats)
                 Case Else
 
                     Dim video As New SelectVideo
                     ' Rows without an itag are not listed, so each list entry keeps its token row.
                     Dim listedRows As New List(Of Integer)
-                    For i = 0 To UBound(token2)
-                        If token2(i, 0) <> "" Then
-                            video.VideoLB.Items.Add(videoIDtoDescription(token2(i, 0)))
+                    For i = 0 To UBound(formats)
+                        If formats(i, 0) <> "" Then
+                            video.VideoLB.Items.Add(videoIDtoDescription(formats(i, 0)))
                             listedRows.Add(i)
                         End If
                     Next
@@ -212,11 +212,11 @@ Partial Public Class Window1
                     ' closes the dialog.
                     video.ShowDialog()
                     s = listedRows(video.VideoLB.SelectedIndex)
-                    YoutubeVideo = token2(s, 0) & "|" & token2(s, 1)
+                    YoutubeVideo = formats(s, 0) & "|" & formats(s, 1)
             End Select
 
             ' Only the itag of the chosen row is passed on, replacing the joined list built above.
-            YoutubeVideo = token2(s, 0)
+            YoutubeVideo = formats(s, 0)
         Else
             ' For other sites the title comes from the first result row, and the page URL itself
             ' is handed on as the download source.
