@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.IO
 Imports System.Threading
 Imports System.Web
-Imports UltraID3Lib
+Imports HundredMilesSoftware.UltraID3Lib
 Imports System.Security.Cryptography
 Imports System.Convert
 Imports System.Windows.Threading

@@ -1,4 +1,4 @@
-Imports UltraID3Lib
+Imports HundredMilesSoftware.UltraID3Lib
 Imports Un4seen.Bass
 Imports System.Web.Script.Serialization
 Imports System.Windows

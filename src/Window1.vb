@@ -8,8 +8,8 @@ Imports System.Net.Sockets
 Imports System.Web
 Imports System.ComponentModel.TypeConverter
 Imports System.Windows
-Imports un4seen.bass
-Imports UltraID3Lib
+Imports Un4seen.Bass
+Imports HundredMilesSoftware.UltraID3Lib
 Imports System.Windows.Controls
 Imports System.Web.Script.Serialization
 Imports System.Web.HttpUtility
