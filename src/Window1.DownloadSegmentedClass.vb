@@ -305,9 +305,7 @@ Partial Public Class Window1
 
         'ISURLYOUTUBE2 FUNCTION
         Private Function isUrlYoutube2(ByVal url As String) As Boolean
-            Dim isYoutube As Boolean = Text.RegularExpressions.Regex.IsMatch(url, "(?i)^https?://(www\.)?youtube\.com/watch\?v=")
-
-            Return isYoutube
+            Return Text.RegularExpressions.Regex.IsMatch(url, "(?i)^https?://(www\.)?youtube\.com/watch\?v=")
         End Function
 
 

@@ -103,8 +103,7 @@ Partial Public Class Window1
     End Sub
 
     Public Function dosfilter(ByVal inputDOS As String) As String
-        Dim tempDOS = Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(HttpUtility.HtmlDecode(inputDOS), ">", " "), "<", " "), ":", " "), """", "'"), "/", " "), "\", " "), "?", " "), "*", " "), "|", " "), vbLf, ""), vbCr, "")
-        Return tempDOS
+        Return Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(HttpUtility.HtmlDecode(inputDOS), ">", " "), "<", " "), ":", " "), """", "'"), "/", " "), "\", " "), "?", " "), "*", " "), "|", " "), vbLf, ""), vbCr, "")
     End Function
 
     Private Sub removeAllBt_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles removeAllBt.Click

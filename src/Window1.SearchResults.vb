@@ -22,7 +22,6 @@ Partial Public Class Window1
         ResultsStackPanel.Children.Clear()
         ' startIndex moves in steps of 50, so the division is exact: startIndex 50 shows "Page 2".
         PageLb.Content = "Page " & CInt(startIndex / resPerPage) + 1 'set page number
-        Dim doc As New Xml.XmlDocument()
         Dim url As String = SearchBox.Text
         ' Spaces become "+" and the whole query is lowercased, so "Foo Bar" is sent as "foo+bar".
         url = Uri.EscapeDataString(url).Replace("%20", "+").ToLower()
@@ -59,9 +58,8 @@ Partial Public Class Window1
         ReDim ResLine(lastIndex)
         ReDim ResURL(lastIndex)
         ReDim ResThumbnail(lastIndex)
-        Dim bitImg As New BitmapImage
         ' One ghost bitmap is shared as the empty-rating background of every row.
-        bitImg = New BitmapImage(rating_ghostUri)
+        Dim bitImg As New BitmapImage(rating_ghostUri)
 
         For j As Object = 0 To feed.Length - 1
             Dim itm As Object = feed(j)

@@ -67,7 +67,6 @@ Partial Public Class Window1
                 ' below reads and downloadComplete shows and then deletes.
                 AlbumCoverURL = SaveImageAs
                 Dim psi As New ProcessStartInfo(prog_dir & "mntge.xml")
-                Dim ConverterProcess As New Process
                 psi.WindowStyle = ProcessWindowStyle.Hidden
                 psi.UseShellExecute = False
                 psi.CreateNoWindow = True
@@ -130,7 +129,7 @@ NoID3v1Tag:
             On Error GoTo noResult
 
             Dim client As New System.Net.WebClient()
-            Dim searchurl As String = VideoTitle.ToString.Trim
+            Dim searchurl As String = VideoTitle.Trim
             searchurl = searchurl.Replace(" ", "+")
 
             searchurl = removeTextInside(searchurl, "(", ")")
@@ -225,10 +224,10 @@ noResult:
             ' With a known artist, an advanced query on title plus artist is used. Otherwise the
             ' raw video title is searched.
             If Artist <> "" Then
-                musicbrainz &= SongTitle.ToString.Replace(" ", "+")
+                musicbrainz &= SongTitle.Replace(" ", "+")
                 musicbrainz &= "+AND+artist%3A" & Artist & "&adv=on"
             Else
-                musicbrainz &= VideoTitle.ToString.Replace(" ", "+")
+                musicbrainz &= VideoTitle.Replace(" ", "+")
             End If
 
             musicbrainz &= "&type=track&limit=1&handlearguments=1"
@@ -353,7 +352,6 @@ noResult:
             End Select
 
             Dim psi As New ProcessStartInfo(prog_dir & "cnlayout.xml")
-            Dim ConverterProcess As New Process
             psi.WindowStyle = ProcessWindowStyle.Hidden
             psi.UseShellExecute = False
             psi.CreateNoWindow = True
@@ -430,7 +428,6 @@ noResult:
         End Sub
 
         Public Sub CombineFiles(sourceFileList As List(Of String), targetFile As String)
-            Dim i As Integer = 1
             ' FileMode.Create truncates an existing target. With an empty list the target is left
             ' empty.
             Using fsTarget = New FileStream(targetFile, FileMode.Create)
@@ -444,7 +441,6 @@ noResult:
                                 bw.Write(br.ReadBytes(fsSource.Length))
                             End Using
                         End Using
-                        i = i + 1
                     Next
                 End Using
             End Using

@@ -103,10 +103,10 @@ Partial Public Class Window1
         ' UserState holds the page link, the download slot and a third value passed on to
         ' readVideoPage.
         Arg = e.UserState
-        Dim reader2 As System.IO.StreamReader = New System.IO.StreamReader(e.Result)
-        Dim result2 As String = reader2.ReadToEnd()
-        reader2.Close()
-        readVideoPage(result2, Arg(0), Arg(1), Arg(2))
+        Dim reader As System.IO.StreamReader = New System.IO.StreamReader(e.Result)
+        Dim result As String = reader.ReadToEnd()
+        reader.Close()
+        readVideoPage(result, Arg(0), Arg(1), Arg(2))
         Exit Sub
 ERR:
         MyDownload(Arg(1)).pageURL = Arg(0)
@@ -173,7 +173,6 @@ ERR:
         End Select
         Dim startInfo As New ProcessStartInfo(AppPath & "cnlayout.xml")
 
-        Dim Exe2Run As New Process
         startInfo.WindowStyle = ProcessWindowStyle.Hidden
         startInfo.UseShellExecute = False
         startInfo.CreateNoWindow = True
@@ -347,7 +346,6 @@ ERR:
             ResultsStackPanel.Children.Clear()
             ' CInt rounds half to even. For example, startIndex 20 gives "Page 2".
             PageLb.Content = "Page " & CInt(startIndex / 20) + 1
-            Dim xmlRes As New Xml.XmlDocument
             Dim xmlurl As String = SearchBox.Text
             ' The external tool returns one title for the link, so only the row at startIndex is
             ' built.
@@ -370,9 +368,7 @@ ERR:
             ReDim ResLine(20 + startIndex)
             ReDim ResURL(20 + startIndex)
 
-            Dim bm As New BitmapImage()
-
-            bm = New BitmapImage(rating_ghostUri)
+            Dim bm As New BitmapImage(rating_ghostUri)
 
             If str = "" Then
                 MessageBox.Show("No results found. Try a different search.")

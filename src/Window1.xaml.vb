@@ -149,18 +149,17 @@ Partial Public Class Window1
         Dim YoutubeVideo As String
         Dim s As Object
         If isUrlYoutube(url) Then
-            Dim videoString As String = html
             Dim start As Integer = 1
             Dim i As Integer, ii As Integer
-            Title = FindInText(start, videoString, "og:title"" content=""", """")
+            Title = FindInText(start, html, "og:title"" content=""", """")
             Title = dosfilter(Title)
-            YoutubeVideo = FindInText(start, videoString, "url_encoded_fmt_stream_map"": """, """")
-            ii = videoString.IndexOf("watch-extra-info-left")
+            YoutubeVideo = FindInText(start, html, "url_encoded_fmt_stream_map"": """, """")
+            ii = html.IndexOf("watch-extra-info-left")
             ' The artist and the title without artist are read only when this section is present.
             ' Otherwise both stay empty.
             If ii <> -1 Then
-                artist = FindInText(ii, videoString, "<strong>", "</strong>").ToString.Trim
-                TitleOnly = FindInText(ii, videoString, "</a> - ", "</span>").ToString.Trim
+                artist = FindInText(ii, html, "<strong>", "</strong>").ToString.Trim
+                TitleOnly = FindInText(ii, html, "</a> - ", "</span>").ToString.Trim
             End If
 
 
