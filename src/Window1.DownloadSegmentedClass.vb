@@ -170,14 +170,14 @@ Partial Public Class Window1
                 ' Five parts, because the loop runs 0 To LAST_THREAD inclusive. For FileSize
                 ' 1003, PartSize is 201, giving ranges 0-200, 201-401, 402-602, 603-803 and
                 ' 804-1002.
-                Dim PartSize As Integer = Math.Ceiling(FileSize / 5)
-                If FileSize < 5 Then
+                Dim PartSize As Integer = Math.Ceiling(FileSize / numsegments)
+                If FileSize < numsegments Then
                     MessageBox.Show("File error or file too small.")
                     Return False
                 End If
 
                 ' Arrays declared with LAST_THREAD as the upper bound hold indexes 0 to 4, so
-                ' five ranges. The 5 passed to JoinFile must match this count.
+                ' five ranges. The numsegments passed to JoinFile must match this count.
                 Dim dr(LAST_THREAD) As DownloadRangeClass
                 Dim dt(LAST_THREAD) As Thread
 
@@ -223,7 +223,7 @@ Partial Public Class Window1
 
                 'STEP 5. JOIN FILE
                 If Success Then
-                    JoinFile(SaveAs, 5)
+                    JoinFile(SaveAs, numsegments)
                     downloadSegmentedComplete()
                     isComplete = True
                 Else
