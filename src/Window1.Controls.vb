@@ -14,12 +14,6 @@ Imports System.Windows.Media.Imaging
 Partial Public Class Window1
     Inherits System.Windows.Window
 
-    ' Declarations
-
-    ' DownloadSegmentedClass variable
-
-    ' Media player variable
-
     Private Sub changeBGConverting(ByVal sender As Object, ByVal i As Integer, ByVal myURI As Uri)
         Dim myBrush As New ImageBrush()
         myBrush.ImageSource = New BitmapImage(myURI)

@@ -21,13 +21,6 @@ Imports HundredMilesSoftware.UltraID3Lib
 Partial Public Class Window1
     Inherits System.Windows.Window
 
-    'WINDOW CONTROLS
-
-
-    '**********************************************************************************************
-    ' ONLY VARIABLES AND DOWNLOAD SEGMENTED CLASS' METHOD
-    '**********************************************************************************************
-
 #Region "Download Class Segmented"
 
 

@@ -365,9 +365,4 @@ Partial Public Class Window1
         Process.Start("https://plusone.google.com/_/+1/confirm?hl=en&url=http%3A%2F%2Fvideotool.example%2F&title=MireVex+YouTube+Downloader")
     End Sub
 
-
-#Region "controls"
-
-#End Region
-
 End Class
